@@ -346,7 +346,7 @@ Public Class SeedTcpServer
     ''' Returns the header's type byte, or 255 if the header or payload is cut short. A sender using
     ''' type 255 is therefore indistinguishable from a failure.
     ''' </summary>
-    Private Function ReadMessage(ByVal sStream As NetworkStream, ByRef hBuf() As Byte, ByRef dBuf() As Byte) As Byte
+    Friend Shared Function ReadMessage(ByVal sStream As NetworkStream, ByRef hBuf() As Byte, ByRef dBuf() As Byte) As Byte
         Dim dataLen As Integer
         Dim cCode As Byte
 
@@ -372,7 +372,7 @@ Public Class SeedTcpServer
     ''' arrive. Read returns 0 once the peer has closed, so a total below count means the stream
     ''' ended.
     ''' </summary>
-    Private Function ReadFull(ByVal sStream As NetworkStream, ByVal buf() As Byte, ByVal count As Integer) As Integer
+    Friend Shared Function ReadFull(ByVal sStream As NetworkStream, ByVal buf() As Byte, ByVal count As Integer) As Integer
         Dim total As Integer = 0
         Dim n As Integer
         While total < count
