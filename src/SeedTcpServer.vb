@@ -313,7 +313,6 @@ Public Class SeedTcpServer
                     cStatus(ConnId).CmdCounter += 1
                     ReDim cStatus(ConnId).CmdBuf(0 To cntDBuf.Length - 1)
                     Buffer.BlockCopy(cntDBuf, 0, cStatus(ConnId).CmdBuf, 0, cntDBuf.Length)
-                    cStatus(ConnId).CmdStatus = 1
                     ' IsBgReadRunning stays False while the handler runs, so a ReadCommandResponse
                     ' call made meanwhile reads the stream itself.
                     cStatus(ConnId).IsBgReadRunning = False

@@ -133,6 +133,18 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
+    Public Sub J7_HandlerAsksTheClientAndTheCommandIsDeliveredOnce()
+        ConnectSlot1()
+        ServerAsks = True
+        ClientAnswer = New Byte() {7, 8, 9}
+        Client.WriteCommand(New Byte() {5, 6})
+        Assert.Equal("server got 1: 5,6", NextEvent())
+        Assert.Equal("client got 1: 1", NextEvent())
+        Assert.Equal("server asked 0: 7,8,9", NextEvent())
+        Assert.Null(NextEvent(500))
+    End Sub
+
+    <Fact>
     Public Sub J8_DisconnectFreesTheSlotAndServerCloseNotifiesTheClient()
         ConnectSlot1()
         Assert.Equal(0, Client.Disconnect())
