@@ -384,7 +384,8 @@ Public Class SeedTcpServer
 
     ''' <summary>
     ''' IsClosing and the Nothing checks make repeated calls harmless. Closing the stream makes the
-    ''' reader thread's blocked Read fail so that thread ends.
+    ''' reader thread's blocked Read fail so that thread ends; when IsThreadJoinNeeded, it is joined
+    ''' before the slot is cleared, unless this runs on it.
     ''' </summary>
     Private Function DisconnectClient(ByVal ConnId As Integer, ByVal IsNotifyNeeded As Boolean, _
         ByVal IsThreadJoinNeeded As Boolean) As Integer
@@ -404,6 +405,7 @@ Public Class SeedTcpServer
                 End If
 
                 If Not IsNothing(cStatus(ConnId).Thread) Then
+                    If IsThreadJoinNeeded AndAlso cStatus(ConnId).Thread IsNot Thread.CurrentThread Then cStatus(ConnId).Thread.Join()
                     cStatus(ConnId).Thread = Nothing
                 End If
                 ' Clearing the entry frees the slot for a reconnect and makes later writes fail.

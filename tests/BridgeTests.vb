@@ -156,6 +156,20 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
+    Public Sub ManyClientsTakingOverTheSameSlotInARowLeaveItWorking()
+        Dim clients As New List(Of SeedTcpClient)
+        For i As Integer = 1 To 50
+            clients.Add(New SeedTcpClient)
+            Assert.Equal(0, clients.Last.Connect(Port, 1, 2000))
+            If i > 1 Then Assert.Equal("disconnected 1", NextEvent())
+            Assert.Equal("connected 1", NextEvent())
+        Next
+        clients.Last.WriteCommand(New Byte() {9})
+        Assert.Equal("server got 1: 9", NextEvent())
+        clients.ForEach(Sub(c) c.Disconnect())
+    End Sub
+
+    <Fact>
     Public Sub PayloadsOver65535BytesPassWholeBothWays()
         ConnectSlot1()
         Dim payload(0 To 69999) As Byte
