@@ -208,8 +208,8 @@ Public Class SeedTcpServer
                 ElseIf cStatus(ConnId).CmdStatus = 1 Then
                     ' A pending command, such as one read directly below, is delivered before
                     ' waiting further, so commands arriving ahead of the response are not lost.
-                    RaiseEvent ClientCommandReceived(ConnId, cStatus(ConnId).CmdCounter, cStatus(ConnId).CmdBuf)
                     cStatus(ConnId).CmdStatus = 0
+                    RaiseEvent ClientCommandReceived(ConnId, cStatus(ConnId).CmdCounter, cStatus(ConnId).CmdBuf)
                     Thread.Sleep(0)
                 ElseIf cStatus(ConnId).IsBgReadRunning = False Then
                     cCode = ReadMessage(cStatus(ConnId).Stream, cntHBuf, cntDBuf)
@@ -247,8 +247,8 @@ Public Class SeedTcpServer
     End Function
 
     ''' <summary>
-    ''' The accept loop exits only when AcceptTcpClient or a stream call throws, usually after Close
-    ''' stops the listener.
+    ''' The accept loop exits only when AcceptTcpClient or an event handler throws, usually after
+    ''' Close stops the listener.
     ''' </summary>
     Private Function Listen() As Integer
         Dim cntBId(0 To 0) As Byte
@@ -262,33 +262,41 @@ Public Class SeedTcpServer
                 nStream = tClient.GetStream
                 ' Handshake: the client sends its slot byte, and the server echoes it to accept. A
                 ' missing or out-of-range byte closes the connection without an echo.
-                If nStream.Read(cntBId, 0, 1) = 1 Then
-                    If cntBId(0) < cStatus.Length Then
-                        nStream.Write(cntBId, 0, 1)
-                        ' A client already in this slot is dropped, with notification, before the
-                        ' new one takes it over.
-                        If Not IsNothing(cStatus(cntBId(0))) Then
-                            If Not IsNothing(cStatus(cntBId(0)).TcpClient) Then
-                                DisconnectClient(cntBId(0), True, True)
+                ' A client that drops during the handshake is closed, and the loop accepts on.
+                Try
+                    If nStream.Read(cntBId, 0, 1) = 1 Then
+                        If cntBId(0) < cStatus.Length Then
+                            nStream.Write(cntBId, 0, 1)
+                            ' A client already in this slot is dropped, with notification, before the
+                            ' new one takes it over.
+                            If Not IsNothing(cStatus(cntBId(0))) Then
+                                If Not IsNothing(cStatus(cntBId(0)).TcpClient) Then
+                                    DisconnectClient(cntBId(0), True, True)
+                                End If
                             End If
+
+                            cStatus(cntBId(0)) = New SeedClientStatus
+                            cStatus(cntBId(0)).TcpClient = tClient
+                            cStatus(cntBId(0)).Stream = nStream
+                            ' The reader gets its own copy of the id, as the next handshake reuses
+                            ' cntBId.
+                            Dim connId As Byte = cntBId(0)
+                            cStatus(cntBId(0)).Thread = New Thread(Sub() StreamBackgroundRead(connId))
+                            cStatus(cntBId(0)).Thread.IsBackground = True
+                            cStatus(cntBId(0)).Thread.Start()
+                            RaiseEvent ClientConnected(cntBId(0))
+
+                        Else
+                            nStream.Close()
+                            tClient.Close()
                         End If
-
-                        cStatus(cntBId(0)) = New SeedClientStatus
-                        cStatus(cntBId(0)).TcpClient = tClient
-                        cStatus(cntBId(0)).Stream = nStream
-                        cStatus(cntBId(0)).Thread = New Thread(Sub() StreamBackgroundRead(cntBId(0)))
-                        cStatus(cntBId(0)).Thread.IsBackground = True
-                        cStatus(cntBId(0)).Thread.Start()
-                        RaiseEvent ClientConnected(cntBId(0))
-
                     Else
                         nStream.Close()
                         tClient.Close()
                     End If
-                Else
-                    nStream.Close()
+                Catch ex As IO.IOException
                     tClient.Close()
-                End If
+                End Try
             End While
 
         Catch ex As Exception

@@ -61,6 +61,15 @@ Public Class BridgeTests
 
     <Fact>
     Public Sub J2_ConnectTakesTheSlot()
+        ' A client that resets its connection during the handshake leaves the server accepting.
+        ' The server reads the dropped client's byte after its reset, while it waits on another.
+        Dim waiting As New TcpClient, dropped As New TcpClient
+        waiting.Connect(IPAddress.Loopback, Port)
+        dropped.Connect(IPAddress.Loopback, Port)
+        dropped.LingerState = New LingerOption(True, 0)
+        dropped.GetStream.Write({0}, 0, 1)
+        dropped.Close()
+        waiting.GetStream.Write({9}, 0, 1)
         Assert.Equal(0, ConnectSlot1())
     End Sub
 
@@ -140,6 +149,19 @@ Public Class BridgeTests
         Client.WriteCommand(New Byte() {5, 6})
         Assert.Equal("server got 1: 5,6", NextEvent())
         Assert.Equal("client got 1: 1", NextEvent())
+        Assert.Equal("server asked 0: 7,8,9", NextEvent())
+        Assert.Null(NextEvent(500))
+        ' A command arriving while the handler waits is delivered once, and its own handler can ask.
+        ClientAnswer = Nothing
+        Client.WriteCommand(New Byte() {5, 6})
+        Assert.Equal("server got 2: 5,6", NextEvent())
+        Assert.Equal("client got 2: 1", NextEvent())
+        Client.WriteCommand(New Byte() {3})
+        Assert.Equal("server got 3: 3", NextEvent())
+        Assert.Equal("client got 3: 1", NextEvent())
+        Client.WriteCommandResponse(New Byte() {7, 8, 9})
+        Client.WriteCommandResponse(New Byte() {7, 8, 9})
+        Assert.Equal("server asked 0: 7,8,9", NextEvent())
         Assert.Equal("server asked 0: 7,8,9", NextEvent())
         Assert.Null(NextEvent(500))
     End Sub
