@@ -364,7 +364,7 @@ Public Class SeedTcpServer
         cCode = hBuf(0)
         ' For example, the header 1,0,1,0 gives a 256-byte response. A length of 0 yields an empty
         ' array, and the ReadFull call below then succeeds with 0 bytes.
-        dataLen = CType((hBuf(1) * 65536) + (hBuf(2) * 256) + hBuf(3), Integer)
+        dataLen = (hBuf(1) * 65536) + (hBuf(2) * 256) + hBuf(3)
         ReDim dBuf(0 To dataLen - 1)
 
         If ReadFull(sStream, dBuf, dataLen) <> dataLen Then
