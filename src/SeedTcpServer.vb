@@ -330,9 +330,6 @@ Public Class SeedTcpServer
                     cStatus(ConnId).IsBgReadRunning = True
                     cStatus(ConnId).CmdStatus = 0
                 ElseIf cCode = 1 Then
-                    cStatus(ConnId).ResBuf = cntDBuf
-                    ' ReDim replaces the array just assigned, so ResBuf ends up an independent
-                    ' copy of cntDBuf.
                     ReDim cStatus(ConnId).ResBuf(0 To cntDBuf.Length - 1)
                     Buffer.BlockCopy(cntDBuf, 0, cStatus(ConnId).ResBuf, 0, cntDBuf.Length)
                     cStatus(ConnId).ResStatus = 1
